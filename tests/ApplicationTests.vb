@@ -30,8 +30,8 @@ Public Class ApplicationTests
         m_server = MicroscopeServer.Start(TestState)
         Assert.True(m_app.Connect())
         Assert.True(m_app.Connected())
-        ' Already connected: the new address is ignored.
-        Assert.True(m_app.Connect("127.0.0.2"))
+        ' Already connected: the new password is ignored.
+        Assert.True(m_app.Connect("127.0.0.1", "wrong"))
         Assert.Equal("3", m_app.GetState("pixelsPerLine"))
         m_app.Disconnect()
         Assert.True(m_app.Connect("127.0.0.1"))
@@ -46,7 +46,7 @@ Public Class ApplicationTests
 
     <Fact>
     Public Sub ConnectWithNothingListeningFails()
-        Assert.False(m_app.Connect("127.0.0.2"))
+        Assert.False(m_app.Connect("127.0.0.1"))
         Assert.False(m_app.Connected())
     End Sub
 
@@ -70,10 +70,10 @@ Public Class ApplicationTests
 
     <Fact>
     Public Sub GetStateGivesUpAfterItsRetriesAgainstASilentServer()
-        Dim silent As New TcpListener(IPAddress.Parse("127.0.0.2"), 1236)
+        Dim silent As New TcpListener(IPAddress.Loopback, 1236)
         silent.Start()
         Try
-            Assert.True(m_app.Connect("127.0.0.2"))
+            Assert.True(m_app.Connect("127.0.0.1"))
             Using peer As TcpClient = silent.AcceptTcpClient()
                 m_app.SetTimeoutAndRetries(100, 2)
                 Assert.Equal("", m_app.GetState("pixelsPerLine"))
