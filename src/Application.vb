@@ -121,8 +121,12 @@ Public Class Application
                 m_oWriter = Nothing
                 m_oReader = Nothing
 
-                ' Close the TcpClient with a shutdown.
-                m_oClient.Client.Disconnect(True)
+                ' Close the TcpClient with a shutdown. The shutdown may fail when the server has
+                ' already dropped the link, and the client is closed all the same.
+                Try
+                    m_oClient.Client.Disconnect(True)
+                Catch ex As Exception
+                End Try
                 m_oClient.Close()
                 m_oClient = Nothing
 
@@ -234,20 +238,21 @@ Public Class Application
             ' Every exchange in this class has the same shape. Write one line, expect a line
             ' starting with "ACK", then read lines until one starts with "DONE". The whole command
             ' is re-sent after each failed read. A line that arrives but is not ACK also causes a
-            ' resend, but it does not count as a try.
+            ' resend, and it counts as a try too.
             While (True)
                 m_oWriter.Write(writeCommand.ToString())
                 m_oWriter.Flush()
                 Try
                     ' A read timeout throws an IOException. A closed stream makes ReadLine return
-                    ' Nothing, and StartsWith on Nothing throws too. Both are caught and counted.
+                    ' Nothing, and StartsWith on Nothing throws too. Both are caught, and counted
+                    ' below.
                     If (m_oReader.ReadLine().StartsWith("ACK")) Then Exit While
                 Catch ex As Exception
-                    numTries = numTries + 1
-                    If (numTries > m_numRetries) Then
-                        Return False
-                    End If
                 End Try
+                numTries = numTries + 1
+                If (numTries > m_numRetries) Then
+                    Return False
+                End If
             End While
 
             ' Get the response
@@ -266,10 +271,10 @@ Public Class Application
                     numTries = numTries + 1
                     ' The reply phase tolerates 360 times more failed reads than the send phase.
                     ' With the defaults of 5 retries and a 2000 ms timeout, that is 1801 failed
-                    ' reads, roughly one hour, and the function still returns True when the count
-                    ' is exceeded.
+                    ' reads, roughly one hour, and the function returns False when the count is
+                    ' exceeded.
                     If (numTries > (360 * m_numRetries)) Then
-                        Return True
+                        Return False
                     End If
                 End Try
             End While
@@ -322,11 +327,11 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    ' A failed exchange returns "", the same value as an unknown key, so callers
-                    ' cannot tell the two apart.
-                    If (iCF > m_numRetries) Then Return ""
                 End Try
+                iCF += 1
+                ' A failed exchange returns "", the same value as an unknown key, so callers
+                ' cannot tell the two apart.
+                If (iCF > m_numRetries) Then Return ""
             End While
 
             ' Get the response
@@ -370,9 +375,9 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    If (iCF > m_numRetries) Then Return Double.NaN
                 End Try
+                iCF += 1
+                If (iCF > m_numRetries) Then Return Double.NaN
             End While
 
             ' Get the response
@@ -423,9 +428,9 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    If (iCF > m_numRetries) Then Return Double.NaN
                 End Try
+                iCF += 1
+                If (iCF > m_numRetries) Then Return Double.NaN
             End While
 
             ' Get the response
@@ -493,11 +498,12 @@ Public Class Application
             ByVal linesPerFrame As Integer) As UInt32(,)
         SyncLock m_oSync
             If Not m_connected Then Return Nothing
-            ' The buffer is only reallocated when the dimensions change. Otherwise the same array
-            ' is handed back each time, so the next call overwrites what an earlier caller
-            ' received.
+            ' The buffer is only reallocated when the dimensions change or Disconnect unpinned it.
+            ' Otherwise the same array is handed back each time, so the next call overwrites what
+            ' an earlier caller received.
             If ((m_iImageBuffer.GetLength(0) <> pixelsPerLine) OrElse _
-                (m_iImageBuffer.GetLength(1) <> linesPerFrame)) Then
+                (m_iImageBuffer.GetLength(1) <> linesPerFrame) OrElse _
+                (m_hndImage.IsAllocated = False)) Then
 
                 ' The old handle is unpinned before the array is replaced. Otherwise the previous
                 ' array would stay pinned and never be collected.
@@ -523,9 +529,9 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    If (iCF > m_numRetries) Then Return Nothing
                 End Try
+                iCF += 1
+                If (iCF > m_numRetries) Then Return Nothing
             End While
 
             ' Wait for the status
@@ -569,9 +575,9 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    If (iCF > m_numRetries) Then Return False
                 End Try
+                iCF += 1
+                If (iCF > m_numRetries) Then Return False
             End While
 
             Dim bResult As Boolean = False
@@ -612,7 +618,7 @@ Public Class Application
             If Not m_connected Then Return Nothing
             ' Sizes below 1 are raised to one sample.
             If (bufferSize < 1) Then bufferSize = 1
-            If (m_iRawDataBuffer.Length <> bufferSize) Then
+            If ((m_iRawDataBuffer.Length <> bufferSize) OrElse (m_hndRawData.IsAllocated = False)) Then
 
                 If (m_hndRawData.IsAllocated = True) Then _
                     m_hndRawData.Free()
@@ -654,9 +660,9 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    If (iCF > m_numRetries) Then Return 0
                 End Try
+                iCF += 1
+                If (iCF > m_numRetries) Then Return 0
             End While
 
             ' Get the response
@@ -703,9 +709,9 @@ Public Class Application
                 Try
                     If m_oReader.ReadLine().StartsWith("ACK") Then Exit While
                 Catch ex As Exception
-                    iCF += 1
-                    If (iCF > m_numRetries) Then Return 0
                 End Try
+                iCF += 1
+                If (iCF > m_numRetries) Then Return 0
             End While
 
             ' Get the response

@@ -68,22 +68,46 @@ Public Class ApplicationTests
         Assert.Equal(0, m_app.SamplesPerPixel())
     End Sub
 
-    <Fact>
-    Public Sub GetStateGivesUpAfterItsRetriesAgainstASilentServer()
-        Dim silent As New TcpListener(IPAddress.Loopback, 1236)
-        silent.Start()
+    ''' <summary>
+    ''' Runs calls against a server on 127.0.0.1:1236 that answers each of the first ten requests but
+    ''' -x with answer, or with nothing if answer is Nothing, and returns the request lines it received.
+    ''' </summary>
+    Private Function RequestsToAFakeServer(ByVal answer As String, ByVal calls As Action) As String()
+        Dim fake As New TcpListener(IPAddress.Loopback, 1236)
+        fake.Start()
         Try
             Assert.True(m_app.Connect("127.0.0.1"))
-            Using peer As TcpClient = silent.AcceptTcpClient()
+            Using peer As TcpClient = fake.AcceptTcpClient()
+                Dim requests As New List(Of String)
+                Dim serving As Task = Task.Run(
+                    Sub()
+                        Dim reader As New StreamReader(peer.GetStream())
+                        Dim writer As New StreamWriter(peer.GetStream()) With {.AutoFlush = True}
+                        Dim line As String = reader.ReadLine()
+                        While (line IsNot Nothing)
+                            requests.Add(line)
+                            If (answer IsNot Nothing AndAlso requests.Count <= 10 AndAlso line <> "-x") Then writer.WriteLine(answer)
+                            line = reader.ReadLine()
+                        End While
+                    End Sub)
                 m_app.SetTimeoutAndRetries(100, 2)
-                Assert.Equal("", m_app.GetState("pixelsPerLine"))
+                calls()
                 m_app.Disconnect()
-                Dim received As String() = New StreamReader(peer.GetStream()).ReadToEnd().Split(vbCrLf)
-                Assert.Equal(3, received.Count(Function(line) line = "-gts" & Chr(1) & "pixelsPerLine"))
+                serving.Wait()
+                Return requests.ToArray()
             End Using
         Finally
-            silent.Stop()
+            fake.Stop()
         End Try
+    End Function
+
+    <Fact>
+    Public Sub CallsGiveUpAfterTheirRetriesAgainstASilentOrRefusingServer()
+        Dim requests As String() = RequestsToAFakeServer(Nothing, Sub() Assert.Equal("", m_app.GetState("pixelsPerLine")))
+        Assert.Equal(3, requests.Count(Function(line) line = "-gts" & Chr(1) & "pixelsPerLine"))
+        ' A line other than ACK counts as a failed try too.
+        requests = RequestsToAFakeServer("ERROR", Sub() Assert.False(m_app.SendScriptCommands("-dd")))
+        Assert.Equal(3, requests.Count(Function(line) line = "-dd"))
     End Sub
 
     <Fact>
@@ -143,6 +167,10 @@ Public Class ApplicationTests
         ' A new size gets a new buffer.
         m_app.SendScriptCommands("-sts pixelsPerLine 4")
         AssertFrame(1, 4, m_app.GetImage(1))
+        ' After a reconnect the buffer of the same size is pinned again.
+        m_app.Disconnect()
+        Assert.True(m_app.Connect("127.0.0.1"))
+        AssertFrame(1, 4, m_app.GetImage(1))
     End Sub
 
     <Fact>
@@ -185,6 +213,12 @@ Public Class ApplicationTests
         Dim rest As Short() = m_app.ReadRawDataStream(samplesRead)
         Assert.Equal(5, samplesRead)
         Assert.Equal({1003S, 1004S, 1004S, 1005S, 1005S}, rest.Take(5))
+
+        ' After a reconnect the buffer of the same size is pinned again.
+        m_app.Disconnect()
+        Assert.True(m_app.Connect("127.0.0.1"))
+        m_app.GetImage(1)
+        Assert.Equal({1000S, 1000S, 1001S}, m_app.ReadRawDataStream(3, samplesRead))
     End Sub
 
     <Fact>
