@@ -192,7 +192,7 @@ Public Class Application
             ' characters are passed through exactly.
 
             ' Remove any unwanted newlines or spaces at the end of the packet.
-            commands = commands.TrimEnd(New Char() {" "c, ControlChars.Cr, ControlChars.Lf, ControlChars.Cr})
+            commands = commands.TrimEnd(New Char() {" "c, ControlChars.Cr, ControlChars.Lf})
 
             Dim inQuote As Boolean = False
             Dim OpeningQuote As Char
